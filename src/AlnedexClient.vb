@@ -23,6 +23,11 @@ Public Class AlnedexClient
     Private mLastResponseComment As String = ""
     Private mTimeout As Integer = 30000
 
+    Shared Sub New()
+        ' Chr(176) and Asc use code page 1252, which the framework serves only once registered.
+        Encoding.RegisterProvider(CodePagesEncodingProvider.Instance)
+    End Sub
+
     Public Enum ConnectionStatus
         INITIALZED
         SUCCESSFUL
