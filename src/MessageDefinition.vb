@@ -69,7 +69,7 @@ Public Class MessageDefinition
         If ByteArray.Length > aString.Length Then
             Dim myString As String = System.Convert.ToBase64String(ByteArray)
             If includeISO Then
-                Dim returnString As String = "=?UTF-8?B?" & myString & "=?="
+                Dim returnString As String = "=?UTF-8?B?" & myString & "?="
                 Return returnString
             Else
                 Return myString
@@ -87,10 +87,10 @@ Public Class MessageDefinition
         Dim plainPart As String = ""
         Dim attachmentString As String = ""
 
-        subjectLine = Me.SubjectLine
+        subjectLine = ConvertToBase64RFC(Me.SubjectLine, True)
         fromAddress = Me.FromAddress
         hTMLPart = Me.HTMLText
-        plainPart = Me.PlainText
+        plainPart = ConvertToBase64RFC(Me.PlainText, False)
         ' Runs before the parts are written, so image paths in the HTML are already cid:
         ' references when tracking is applied.
         ProcessHTMLImages(hTMLPart, attachmentString)
@@ -168,8 +168,8 @@ Public Class MessageDefinition
 
     ''' <summary>
     ''' Embeds every file of HTMLImageLocationFolder as a part and points HTML references at it. The
-    ''' path must end with a backslash: for "C:\mail\images\" the last subfolder is "images", and
-    ''' "images/logo.gif" in the HTML becomes "cid:logo.gif".
+    ''' path must end with the directory separator: for "C:\mail\images\" (or "/mail/images/") the
+    ''' last subfolder is "images", and "images/logo.gif" in the HTML becomes "cid:logo.gif".
     ''' </summary>
     Private Function ProcessHTMLImages(ByRef anHTMLText As String, ByRef anAttachmentString As String) As Boolean
 
@@ -186,7 +186,7 @@ Public Class MessageDefinition
 
         Dim aTmpFileArray() As String
 
-        aTmpFileArray = Split(HTMLImageLocationFolder, "\")
+        aTmpFileArray = Split(HTMLImageLocationFolder, Path.DirectorySeparatorChar)
         lastSubFolder = aTmpFileArray(aTmpFileArray.Length - 2)
 
         For Each file As String In myArray

@@ -52,4 +52,43 @@ Public Class MessageDefinitionTests
         Assert.Equal("Subject: own" & vbLf & vbLf & "body", lMessage.GetMimeCode())
     End Sub
 
+    <Fact>
+    Public Sub EncodeBase64EncodesOnlyNonAsciiText()
+        Dim lMessage As New MessageDefinition With {.EncodeBase64 = True, .SubjectLine = "Café du jour", .PlainText = "Café ouvert"}
+
+        Dim lMime As String = lMessage.GetMimeCode()
+
+        Dim lSubject As Match = Regex.Match(lMime, "Subject: =\?UTF-8\?B\?(.*)\?=" & vbCrLf)
+        Assert.True(lSubject.Success, lMime)
+        Assert.Equal("Café du jour", Encoding.UTF8.GetString(Convert.FromBase64String(lSubject.Groups(1).Value)))
+        Dim lPlain As Match = Regex.Match(lMime, "Content-Type: text/plain" & vbCrLf & "Content-Transfer-Encoding: base64" & vbCrLf & vbCrLf & "(.*)" & vbCrLf)
+        Assert.True(lPlain.Success, lMime)
+        Assert.Equal("Café ouvert", Encoding.UTF8.GetString(Convert.FromBase64String(lPlain.Groups(1).Value)))
+
+        lMessage.SubjectLine = "Plain"
+        lMessage.PlainText = "ascii"
+        lMime = lMessage.GetMimeCode()
+        Assert.Contains("Subject: Plain" & vbCrLf, lMime)
+        Assert.Contains("Content-Transfer-Encoding: 8bit" & vbCrLf & vbCrLf & "ascii" & vbCrLf, lMime)
+    End Sub
+
+    <Fact>
+    Public Sub ImagesOfTheFolderAreEmbedded()
+        Dim lFolder As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid.ToString("N"), "images")
+        Directory.CreateDirectory(lFolder)
+        File.WriteAllBytes(Path.Combine(lFolder, "logo.gif"), New Byte() {71, 73, 70})
+        File.WriteAllBytes(Path.Combine(lFolder, "pic.png"), New Byte() {137, 80, 78, 71})
+        Dim lMessage As New MessageDefinition With {.TrackViews = False,
+            .HTMLImageLocationFolder = lFolder & Path.DirectorySeparatorChar,
+            .HTMLText = "<body><img src=""images/logo.gif""></body>"}
+
+        Dim lMime As String = lMessage.GetMimeCode()
+
+        Assert.Contains("<img src=""cid:logo.gif"">", lMime)
+        Assert.Contains("------=_MSG_PART_1" & vbCrLf & "Content-Type: image/gif" & vbCrLf & "Content-Transfer-Encoding: base64" & vbCrLf &
+                        "Content-ID: <logo.gif>" & vbCrLf & vbCrLf & "R0lG" & vbCrLf, lMime)
+        Assert.Contains("Content-Type: image/png" & vbCrLf & "Content-Transfer-Encoding: base64" & vbCrLf &
+                        "Content-ID: <pic.png>" & vbCrLf & vbCrLf & "iVBORw==" & vbCrLf, lMime)
+    End Sub
+
 End Class
