@@ -13,6 +13,12 @@ Public Module Server
     Private Class Account
         Public Password As String
         Public EmailsSent As Integer
+
+        Public ReadOnly Property CreditsLeft() As Integer
+            Get
+                Return TrialCredits - EmailsSent
+            End Get
+        End Property
     End Class
 
     Private Class Job
@@ -122,7 +128,7 @@ Public Module Server
                     lResponse.ResponseString = RD_HERE_ARE_THE_STATS
                     lResponse.MaxMails = CStr(TrialCredits)
                     lResponse.EmailsSent = CStr(lAccount.EmailsSent)
-                    lResponse.RemainingMails = CStr(TrialCredits - lAccount.EmailsSent)
+                    lResponse.RemainingMails = CStr(lAccount.CreditsLeft)
                     lResponse.MaxSize = CStr(TrialMaxSize)
                     Return lResponse
                 Case RD_SEND_MAILS
@@ -182,8 +188,8 @@ Public Module Server
             If Trim(lLine) <> "" Then lRecipients = lRecipients + 1
         Next
         If lRecipients = 0 Then Return Reply(RD_DELIVERY_FAILED, "No recipients")
-        If lRecipients > TrialCredits - anAccount.EmailsSent Then
-            Return Reply(RD_DELIVERY_FAILED, lRecipients & " recipients exceed the " & (TrialCredits - anAccount.EmailsSent) & " mail credits left")
+        If lRecipients > anAccount.CreditsLeft Then
+            Return Reply(RD_DELIVERY_FAILED, lRecipients & " recipients exceed the " & anAccount.CreditsLeft & " mail credits left")
         End If
 
         Dim lMailingName As String = ""
