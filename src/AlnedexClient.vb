@@ -165,12 +165,12 @@ Public Class AlnedexClient
 
         mConnectionStatus = ConnectionStatus.INITIALZED
         mHasError = False
+        Dim lis As Socket = Nothing
         'Catchall Try in case of Server Connection Loss
         Try
             Dim lMessageFromServer As String
             Dim lResponseBuffer As String
             LogCall("RDSClient.ConnectToServer")
-            Dim lis As Socket
             Dim lErrorCode As Integer = 0
 
             lErrorCode = 0
@@ -179,7 +179,10 @@ Public Class AlnedexClient
                 lis.Connect(mServerIP, Convert.ToInt32(mServerPort))
             Catch ConnectProblem As SocketException
                 lErrorCode = ConnectProblem.ErrorCode
+                mHasError = True
                 mErrorDetails = "AlnedexClient.ConnectToServer: Could not connect to " & Me.ServerIP & ":" & Me.ServerPort
+                mConnectionStatus = ConnectionStatus.OTHER_ERROR
+                lis.Close()
                 Return lResponse
             End Try
 
@@ -191,9 +194,12 @@ Public Class AlnedexClient
                 Dim lBuffer(16000) As Byte
                 ReDim lBuffer(16000)
                 Dim lRead As Boolean = False
+                ' One decoder for the whole reply keeps a character split between two reads whole.
+                Dim lDecoder As Decoder = Encoding.UTF8.GetDecoder()
                 LogCall("Alnedex.SendCommand: Begin of transmission to " & Me.ServerIP)
                 Dim lSuccess As Boolean
                 lSuccess = SubmitData(aCommand.ToXMLString, lis)
+                If Not lSuccess Then Throw New IOException("Could not send the command to " & Me.ServerIP & ":" & Me.ServerPort)
                 Thread.Sleep(500)
                 lMessageFromServer = ""
                 Do While lis.Connected
@@ -216,17 +222,22 @@ Public Class AlnedexClient
                             lResponse.ResponseString = "Failed"
                             Return lResponse
                         End Try
-                        lResponseBuffer = Encoding.UTF8.GetString(lBuffer, 0, lBytesRead)
+                        Dim lChars(lDecoder.GetCharCount(lBuffer, 0, lBytesRead) - 1) As Char
+                        lDecoder.GetChars(lBuffer, 0, lBytesRead, lChars, 0)
+                        lResponseBuffer = New String(lChars)
                         lMessageFromServer = lMessageFromServer & lResponseBuffer
                         Thread.Sleep(100)
                         lBytesAvailable = lis.Available
                     Loop
-                    If lMessageFromServer = "" Then
+                    ' The time-out counts from the last data received, so a reply that stops short of
+                    ' its end ends the wait.
+                    If lResponseBuffer = "" Then
                         lStartTicks = lStartTicks + 300
                         If lStartTicks >= lTimeOutLimit Then
                             mHasError = True
                             mErrorDetails = "Timeout connecting to " & Me.ServerIP & ":" & Me.ServerPort
                             mConnectionStatus = ConnectionStatus.TIME_OUT
+                            lis.Close()
                             lResponse = New RDXMLResponse
                             lResponse.ResponseString = "Failed"
                             Return lResponse
@@ -254,6 +265,7 @@ Public Class AlnedexClient
             mHasError = True
             mErrorDetails = "RDSClient.ConnectToServer.Error: " & objException.ToString
             mConnectionStatus = ConnectionStatus.OTHER_ERROR
+            If lis IsNot Nothing Then lis.Close()
         End Try
 
         Me.mLastResponseString = lResponse.ResponseString
@@ -276,12 +288,8 @@ Public Class AlnedexClient
                 End If
                 Dim lMessageToSend As String = aString.Substring(lCurrentPosition, lCurrentSize)
                 Dim lData As Char() = lMessageToSend.ToCharArray()
-                Dim lSendBuffer(16000) As Byte
-                ReDim lSendBuffer(lData.Length - 1)
-                Dim i As Integer
-                For i = 0 To lData.Length - 1
-                    lSendBuffer(i) = CByte(Asc(lData.GetValue(i).ToString()))
-                Next
+                ' The locale's ANSI code page, as Chr(176) uses; a double-byte character takes two bytes.
+                Dim lSendBuffer() As Byte = Encoding.GetEncoding(Globalization.CultureInfo.CurrentCulture.TextInfo.ANSICodePage).GetBytes(lData)
                 aSocket.Send(lSendBuffer)
                 lCurrentPosition = lCurrentPosition + lCurrentSize
             End While

@@ -72,7 +72,8 @@ Public Class MessageDefinition
                 Dim returnString As String = "=?UTF-8?B?" & myString & "?="
                 Return returnString
             Else
-                Return myString
+                ' A body part keeps to lines of 76 characters.
+                Return System.Convert.ToBase64String(ByteArray, Base64FormattingOptions.InsertLineBreaks)
             End If
 
         Else
@@ -167,9 +168,9 @@ Public Class MessageDefinition
     End Function
 
     ''' <summary>
-    ''' Embeds every file of HTMLImageLocationFolder as a part and points HTML references at it. The
-    ''' path must end with the directory separator: for "C:\mail\images\" (or "/mail/images/") the
-    ''' last subfolder is "images", and "images/logo.gif" in the HTML becomes "cid:logo.gif".
+    ''' Embeds every image file of HTMLImageLocationFolder as a part and points HTML references at
+    ''' it. The path must end with the directory separator: for "C:\mail\images\" (or "/mail/images/")
+    ''' the last subfolder is "images", and "images/logo.gif" in the HTML becomes "cid:logo.gif".
     ''' </summary>
     Private Function ProcessHTMLImages(ByRef anHTMLText As String, ByRef anAttachmentString As String) As Boolean
 
@@ -202,6 +203,8 @@ Public Class MessageDefinition
             anHTMLText = anHTMLText.Replace(anImageLocationSearch, anImageLocationReplace)
 
             Dim contentTypeInfo As String = GetContentTypeInfo(fileName)
+            ' A file of no known image type has no part headers, so it is not embedded.
+            If contentTypeInfo = "" Then Continue For
             Dim base64Code As String = EncodeBase64File(file)
 
             anAttachmentString = anAttachmentString & "------=_MSG_PART_1" & vbCrLf
@@ -217,18 +220,18 @@ Public Class MessageDefinition
     End Function
 
     ''' <summary>
-    ''' Produces base64 without line breaks. A failed read returns "Error: " plus the exception
-    ''' text, and that text is embedded as the part body.
+    ''' Produces base64 in lines of 76 characters. A failed read throws, so no message is built
+    ''' with a broken image.
     ''' </summary>
     Private Function EncodeBase64File(ByVal aFileName As Object) As String
         Try
             Dim FileBytes As Byte()
             FileBytes = System.IO.File.ReadAllBytes(aFileName)
             Dim Base64String As String
-            Base64String = System.Convert.ToBase64String(FileBytes)
+            Base64String = System.Convert.ToBase64String(FileBytes, Base64FormattingOptions.InsertLineBreaks)
             EncodeBase64File = Base64String
         Catch ex As Exception
-            EncodeBase64File = "Error: " & ex.ToString
+            Throw New IOException("Could not read the image " & aFileName, ex)
         End Try
 
     End Function
@@ -258,7 +261,7 @@ Public Class MessageDefinition
         Else
             If InStr(LCase(aFileName), ".jpg") > 0 Or InStr(LCase(aFileName), ".jpeg") > 0 Then
                 aFileName = "<" & aFileName & ">"
-                returnString = returnString & "Content-Type: image/jpg" & vbCrLf
+                returnString = returnString & "Content-Type: image/jpeg" & vbCrLf
                 returnString = returnString & "Content-Transfer-Encoding: base64" & vbCrLf
                 returnString = returnString & "Content-ID: " & aFileName & vbCrLf
                 returnString = returnString & vbCrLf

@@ -25,8 +25,8 @@ Friend Class RDXMLCommand
 
         Try
 
-            ' Attributes are read in this order. A missing one makes the read throw, so fields
-            ' before it hold the new values and the rest keep what they had.
+            ' Attributes are read in this order. A missing one makes the read throw, and the
+            ' exception goes on to the caller, as the command is then only partly read.
             Command = aCommand.Attributes("CMD").Value.ToString
             UserName = aCommand.Attributes("User").Value.ToString
             Password = aCommand.Attributes("UserPassword").Value.ToString
@@ -46,6 +46,7 @@ Friend Class RDXMLCommand
 
         Catch ex As Exception
             LogCall("RDXMLCommand.CreateFromNode CatchAll Exception: " & ex.ToString)
+            Throw
         End Try
 
 

@@ -53,9 +53,8 @@ Friend Class RDXMLResponse
     End Function
 
     ''' <summary>
-    ''' Fields are joined with "?" in the order CreateFromCrudeString reads them. Only Report,
-    ''' Logfile and UserEmail have "?" escaped as "_mychr176_", so a "?" in any other field shifts
-    ''' every later field when parsed.
+    ''' Fields are joined with "?" in the order CreateFromCrudeString reads them. A "?" inside a
+    ''' text field is escaped as "_mychr176_"; the counters are numbers and hold none.
     ''' </summary>
     Public Function ToCrudeString() As String
         Dim anXMLCode As String
@@ -66,15 +65,15 @@ Friend Class RDXMLResponse
         anXMLCode = anXMLCode & " " & MaxSize & "?"
         anXMLCode = anXMLCode & " " & EmailsSent & "?"
         anXMLCode = anXMLCode & " " & RemainingMails & "?"
-        anXMLCode = anXMLCode & " " & ResponseString & "?"
+        anXMLCode = anXMLCode & " " & Replace(ResponseString, "?", "_mychr176_") & "?"
         anXMLCode = anXMLCode & " " & Replace(Report, "?", "_mychr176_") & "?"
-        anXMLCode = anXMLCode & " " & MessageToUser & "?"
-        anXMLCode = anXMLCode & " " & UserName & "?"
-        anXMLCode = anXMLCode & " " & JobID & "?"
-        anXMLCode = anXMLCode & " " & IsTrialAccount & "?"
+        anXMLCode = anXMLCode & " " & Replace(MessageToUser, "?", "_mychr176_") & "?"
+        anXMLCode = anXMLCode & " " & Replace(UserName, "?", "_mychr176_") & "?"
+        anXMLCode = anXMLCode & " " & Replace(JobID, "?", "_mychr176_") & "?"
+        anXMLCode = anXMLCode & " " & Replace(IsTrialAccount, "?", "_mychr176_") & "?"
         anXMLCode = anXMLCode & " " & Replace(Logfile, "?", "_mychr176_") & "?"
         anXMLCode = anXMLCode & " " & Replace(UserEmail, "?", "_mychr176_") & "?"
-        anXMLCode = anXMLCode & " " & Pwd & "?"
+        anXMLCode = anXMLCode & " " & Replace(Pwd, "?", "_mychr176_") & "?"
         anXMLCode = anXMLCode & "<FinishedXML>"
 
         ToCrudeString = anXMLCode
@@ -102,15 +101,15 @@ Friend Class RDXMLResponse
         MaxSize = Trim(DelimiterArray(1))
         EmailsSent = Trim(DelimiterArray(2))
         RemainingMails = Trim(DelimiterArray(3))
-        ResponseString = Trim(DelimiterArray(4))
+        ResponseString = Trim(Replace(DelimiterArray(4), "_mychr176_", "?"))
         Report = Trim(Replace(DelimiterArray(5), "_mychr176_", "?"))
-        MessageToUser = Trim(DelimiterArray(6))
-        UserName = Trim(DelimiterArray(7))
-        JobID = Trim(DelimiterArray(8))
-        IsTrialAccount = Trim(DelimiterArray(9))
+        MessageToUser = Trim(Replace(DelimiterArray(6), "_mychr176_", "?"))
+        UserName = Trim(Replace(DelimiterArray(7), "_mychr176_", "?"))
+        JobID = Trim(Replace(DelimiterArray(8), "_mychr176_", "?"))
+        IsTrialAccount = Trim(Replace(DelimiterArray(9), "_mychr176_", "?"))
         Logfile = Trim(Replace(DelimiterArray(10), "_mychr176_", "?"))
         UserEmail = Trim(Replace(DelimiterArray(11), "_mychr176_", "?"))
-        Pwd = Trim(DelimiterArray(12))
+        Pwd = Trim(Replace(DelimiterArray(12), "_mychr176_", "?"))
 
     End Sub
 End Class

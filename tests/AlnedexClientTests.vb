@@ -26,11 +26,27 @@ Public Class AlnedexClientTests
     End Sub
 
     <Fact>
-    Public Sub CallWithNothingListeningFails()
+    Public Sub CallWithoutAFullReplyFails()
         Dim lClient As New AlnedexClient With {.ServerIP = "127.0.0.1", .ServerPort = FreePort()}
 
         Assert.False(lClient.RetryMailing("1"))
         Assert.StartsWith("AlnedexClient.ConnectToServer: Could not connect to 127.0.0.1:", lClient.GetErrorDetails())
+
+        ' A server that sends part of a reply and then falls silent.
+        Dim lListener As New TcpListener(IPAddress.Loopback, 0)
+        lListener.Start()
+        lClient.ServerPort = CType(lListener.LocalEndpoint, IPEndPoint).Port
+        lClient.Timeout = 1000
+        Task.Run(Sub()
+                     Dim lPeer As TcpClient = lListener.AcceptTcpClient()
+                     Dim lBuffer(16000) As Byte
+                     lPeer.GetStream().Read(lBuffer, 0, lBuffer.Length)
+                     lPeer.GetStream().Write(Encoding.UTF8.GetBytes("<RDXML> 25?"))
+                     lPeer.GetStream().Read(lBuffer, 0, lBuffer.Length)
+                     lPeer.Close()
+                 End Sub)
+        Assert.True(Task.Run(Function() lClient.RetryMailing("1")).Wait(20000))
+        Assert.Equal(AlnedexClient.ConnectionStatus.TIME_OUT, lClient.GetConnectionStatus())
     End Sub
 
 End Class

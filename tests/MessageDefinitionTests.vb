@@ -54,16 +54,17 @@ Public Class MessageDefinitionTests
 
     <Fact>
     Public Sub EncodeBase64EncodesOnlyNonAsciiText()
-        Dim lMessage As New MessageDefinition With {.EncodeBase64 = True, .SubjectLine = "Café du jour", .PlainText = "Café ouvert"}
+        Dim lMessage As New MessageDefinition With {.EncodeBase64 = True, .SubjectLine = "Café du jour", .PlainText = "Café ouvert" & New String("x"c, 800)}
 
         Dim lMime As String = lMessage.GetMimeCode()
 
         Dim lSubject As Match = Regex.Match(lMime, "Subject: =\?UTF-8\?B\?(.*)\?=" & vbCrLf)
         Assert.True(lSubject.Success, lMime)
         Assert.Equal("Café du jour", Encoding.UTF8.GetString(Convert.FromBase64String(lSubject.Groups(1).Value)))
-        Dim lPlain As Match = Regex.Match(lMime, "Content-Type: text/plain" & vbCrLf & "Content-Transfer-Encoding: base64" & vbCrLf & vbCrLf & "(.*)" & vbCrLf)
+        Dim lPlain As Match = Regex.Match(lMime, "Content-Type: text/plain" & vbCrLf & "Content-Transfer-Encoding: base64" & vbCrLf & vbCrLf & "([^-]*)" & vbCrLf & "--")
         Assert.True(lPlain.Success, lMime)
-        Assert.Equal("Café ouvert", Encoding.UTF8.GetString(Convert.FromBase64String(lPlain.Groups(1).Value)))
+        Assert.Equal("Café ouvert" & New String("x"c, 800), Encoding.UTF8.GetString(Convert.FromBase64String(lPlain.Groups(1).Value)))
+        Assert.DoesNotMatch("[^\r\n]{77}", lMime)
 
         lMessage.SubjectLine = "Plain"
         lMessage.PlainText = "ascii"
@@ -78,6 +79,8 @@ Public Class MessageDefinitionTests
         Directory.CreateDirectory(lFolder)
         File.WriteAllBytes(Path.Combine(lFolder, "logo.gif"), New Byte() {71, 73, 70})
         File.WriteAllBytes(Path.Combine(lFolder, "pic.png"), New Byte() {137, 80, 78, 71})
+        File.WriteAllBytes(Path.Combine(lFolder, "photo.bmp"), New Byte(999) {})
+        File.WriteAllText(Path.Combine(lFolder, "notes.txt"), "not an image")
         Dim lMessage As New MessageDefinition With {.TrackViews = False,
             .HTMLImageLocationFolder = lFolder & Path.DirectorySeparatorChar,
             .HTMLText = "<body><img src=""images/logo.gif""></body>"}
@@ -89,6 +92,9 @@ Public Class MessageDefinitionTests
                         "Content-ID: <logo.gif>" & vbCrLf & vbCrLf & "R0lG" & vbCrLf, lMime)
         Assert.Contains("Content-Type: image/png" & vbCrLf & "Content-Transfer-Encoding: base64" & vbCrLf &
                         "Content-ID: <pic.png>" & vbCrLf & vbCrLf & "iVBORw==" & vbCrLf, lMime)
+        Assert.Contains("Content-ID: <photo.bmp>", lMime)
+        Assert.DoesNotMatch("------=_MSG_PART_1\r\n(?!Content-Type: )", lMime)
+        Assert.DoesNotMatch("[^\r\n]{77}", lMime)
     End Sub
 
 End Class

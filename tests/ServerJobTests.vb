@@ -16,7 +16,7 @@ Public Class ServerJobTests
     End Function
 
     Private Shared Function NewJob(ByVal aClient As AlnedexClient) As String
-        Dim lMessage As New MessageDefinition With {.FromAddress = aClient.UserName, .SubjectLine = "Spring offers", .PlainText = "Hello"}
+        Dim lMessage As New MessageDefinition With {.FromAddress = aClient.UserName, .SubjectLine = "Any plans for spring?", .PlainText = "Hello"}
         Dim lContacts As New DataTable
         lContacts.Columns.Add("Email")
         lContacts.Columns.Add("Name")
@@ -35,6 +35,16 @@ Public Class ServerJobTests
         Assert.Equal("failed", lClient.CreateTrial("Ann", lAddress, "other"))
         Assert.True(lClient.HasError())
         Assert.Contains(lAddress, lClient.GetErrorDetails())
+
+        ' A name outside the ASCII range, sent from a double-byte locale.
+        Dim lCulture As Globalization.CultureInfo = Globalization.CultureInfo.CurrentCulture
+        Globalization.CultureInfo.CurrentCulture = New Globalization.CultureInfo("ja-JP")
+        Try
+            lAddress = Guid.NewGuid.ToString("N") & "@example.org"
+            Assert.Equal(lAddress, lClient.CreateTrial("日本", lAddress, "secret"))
+        Finally
+            Globalization.CultureInfo.CurrentCulture = lCulture
+        End Try
     End Sub
 
     <Fact>
@@ -91,7 +101,7 @@ Public Class ServerJobTests
         Assert.Equal("Queued", lInfo.Status)
         Assert.Equal(lClient.UserName, lInfo.From)
         Assert.Equal("127.0.0.1", lInfo.FromIP)
-        Assert.Equal("Spring offers", lInfo.MailingName)
+        Assert.Equal("Any plans for spring?", lInfo.MailingName)
         Assert.Equal(lJobID, lInfo.JobID)
     End Sub
 

@@ -64,7 +64,7 @@ Public Module Server
 
     Private Sub Serve(ByVal aClient As TcpClient)
         Using aClient
-            ' The client sends each character as one byte of code page 1252.
+            ' The client sends its text in its locale's ANSI code page, which is 1252 here.
             Dim lEncoding As Encoding = Encoding.GetEncoding(1252)
             Dim lStream As NetworkStream = aClient.GetStream()
             Dim lBuffer(16000) As Byte
