@@ -128,7 +128,7 @@ Public Class MessageDefinition
             returnString = returnString & vbCrLf
         Else
             returnString = returnString & "------=_MSG_PART_2" & vbCrLf
-            returnString = returnString & "Content-Type: text/plain" & vbCrLf
+            returnString = returnString & "Content-Type: text/plain; charset=utf-8" & vbCrLf
             returnString = returnString & "Content-Transfer-Encoding: base64" & vbCrLf
             returnString = returnString & vbCrLf
             returnString = returnString & plainPart

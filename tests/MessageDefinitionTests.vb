@@ -61,7 +61,7 @@ Public Class MessageDefinitionTests
         Dim lSubject As Match = Regex.Match(lMime, "Subject: =\?UTF-8\?B\?(.*)\?=" & vbCrLf)
         Assert.True(lSubject.Success, lMime)
         Assert.Equal("Café du jour", Encoding.UTF8.GetString(Convert.FromBase64String(lSubject.Groups(1).Value)))
-        Dim lPlain As Match = Regex.Match(lMime, "Content-Type: text/plain" & vbCrLf & "Content-Transfer-Encoding: base64" & vbCrLf & vbCrLf & "([^-]*)" & vbCrLf & "--")
+        Dim lPlain As Match = Regex.Match(lMime, "Content-Type: text/plain; charset=utf-8" & vbCrLf & "Content-Transfer-Encoding: base64" & vbCrLf & vbCrLf & "([^-]*)" & vbCrLf & "--")
         Assert.True(lPlain.Success, lMime)
         Assert.Equal("Café ouvert" & New String("x"c, 800), Encoding.UTF8.GetString(Convert.FromBase64String(lPlain.Groups(1).Value)))
         Assert.DoesNotMatch("[^\r\n]{77}", lMime)
