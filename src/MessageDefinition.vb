@@ -67,13 +67,13 @@ Public Class MessageDefinition
 
         Dim ByteArray = System.Text.Encoding.UTF8.GetBytes(aString)
         If ByteArray.Length > aString.Length Then
-            Dim myString As String = System.Convert.ToBase64String(ByteArray)
+            ' A body part keeps to lines of 76 characters; an encoded word stays on one line.
+            Dim myString As String = System.Convert.ToBase64String(ByteArray, If(includeISO, Base64FormattingOptions.None, Base64FormattingOptions.InsertLineBreaks))
             If includeISO Then
                 Dim returnString As String = "=?UTF-8?B?" & myString & "?="
                 Return returnString
             Else
-                ' A body part keeps to lines of 76 characters.
-                Return System.Convert.ToBase64String(ByteArray, Base64FormattingOptions.InsertLineBreaks)
+                Return myString
             End If
 
         Else
