@@ -2,7 +2,6 @@ Imports System.IO
 Imports System.Net.Sockets
 Imports System.Threading
 Imports System.Text
-Imports System.Runtime.InteropServices
 Imports System.Diagnostics
 Imports System.Net.NetworkInformation
 
@@ -165,7 +164,7 @@ Public Class AlnedexClient
 
         mConnectionStatus = ConnectionStatus.INITIALZED
         mHasError = False
-        Dim lis As Socket = Nothing
+        Dim lSocket As Socket = Nothing
         'Catchall Try in case of Server Connection Loss
         Try
             Dim lMessageFromServer As String
@@ -173,16 +172,15 @@ Public Class AlnedexClient
             LogCall("RDSClient.ConnectToServer")
             Dim lErrorCode As Integer = 0
 
-            lErrorCode = 0
-            lis = New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
+            lSocket = New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
             Try
-                lis.Connect(mServerIP, Convert.ToInt32(mServerPort))
+                lSocket.Connect(mServerIP, mServerPort)
             Catch ConnectProblem As SocketException
                 lErrorCode = ConnectProblem.ErrorCode
                 mHasError = True
                 mErrorDetails = "AlnedexClient.ConnectToServer: Could not connect to " & Me.ServerIP & ":" & Me.ServerPort
                 mConnectionStatus = ConnectionStatus.OTHER_ERROR
-                lis.Close()
+                lSocket.Close()
                 Return lResponse
             End Try
 
@@ -190,34 +188,32 @@ Public Class AlnedexClient
             lResponseBuffer = ""
             Dim lTimeOutLimit As Integer = Me.Timeout
             Dim lStartTicks As Integer = 0
-            If lErrorCode = 0 And lis.Connected Then
+            If lErrorCode = 0 And lSocket.Connected Then
                 Dim lBuffer(16000) As Byte
-                ReDim lBuffer(16000)
-                Dim lRead As Boolean = False
                 ' One decoder for the whole reply keeps a character split between two reads whole.
                 Dim lDecoder As Decoder = Encoding.UTF8.GetDecoder()
                 LogCall("Alnedex.SendCommand: Begin of transmission to " & Me.ServerIP)
                 Dim lSuccess As Boolean
-                lSuccess = SubmitData(aCommand.ToXMLString, lis)
+                lSuccess = SubmitData(aCommand.ToXMLString, lSocket)
                 If Not lSuccess Then Throw New IOException("Could not send the command to " & Me.ServerIP & ":" & Me.ServerPort)
                 Thread.Sleep(500)
                 lMessageFromServer = ""
-                Do While lis.Connected
+                Do While lSocket.Connected
                     lResponseBuffer = ""
-                    lBytesAvailable = lis.Available
+                    lBytesAvailable = lSocket.Available
 
                     Do While lBytesAvailable > 0
                         lStartTicks = 0
-                        lBytesAvailable = lis.Available
+                        lBytesAvailable = lSocket.Available
                         Dim lBytesRead As Integer
                         Try
-                            lBytesRead = lis.Receive(lBuffer)
+                            lBytesRead = lSocket.Receive(lBuffer)
                         Catch ex As Exception
                             mHasError = True
                             mErrorDetails = "Alnedex.SendCommand.SocketReadError: " & ex.ToString
                             mConnectionStatus = ConnectionStatus.SOCKET_READ_ERROR
                             lBytesRead = 0
-                            lis.Close()
+                            lSocket.Close()
                             lResponse = New RDXMLResponse
                             lResponse.ResponseString = "Failed"
                             Return lResponse
@@ -227,7 +223,7 @@ Public Class AlnedexClient
                         lResponseBuffer = New String(lChars)
                         lMessageFromServer = lMessageFromServer & lResponseBuffer
                         Thread.Sleep(100)
-                        lBytesAvailable = lis.Available
+                        lBytesAvailable = lSocket.Available
                     Loop
                     ' The time-out counts from the last data received, so a reply that stops short of
                     ' its end ends the wait.
@@ -237,7 +233,7 @@ Public Class AlnedexClient
                             mHasError = True
                             mErrorDetails = "Timeout connecting to " & Me.ServerIP & ":" & Me.ServerPort
                             mConnectionStatus = ConnectionStatus.TIME_OUT
-                            lis.Close()
+                            lSocket.Close()
                             lResponse = New RDXMLResponse
                             lResponse.ResponseString = "Failed"
                             Return lResponse
@@ -252,8 +248,8 @@ Public Class AlnedexClient
                         End If
                     End If
                 Loop
-                lis.Close()
-                lis = Nothing
+                lSocket.Close()
+                lSocket = Nothing
 
                 'We are done with communication
                 mHasError = False
@@ -265,7 +261,7 @@ Public Class AlnedexClient
             mHasError = True
             mErrorDetails = "RDSClient.ConnectToServer.Error: " & objException.ToString
             mConnectionStatus = ConnectionStatus.OTHER_ERROR
-            If lis IsNot Nothing Then lis.Close()
+            If lSocket IsNot Nothing Then lSocket.Close()
         End Try
 
         Me.mLastResponseString = lResponse.ResponseString
@@ -275,7 +271,6 @@ Public Class AlnedexClient
     Private Function SubmitData(ByVal aString As String, ByVal aSocket As Socket) As Boolean
         Try
             Dim lBuffer(16000) As Byte
-            ReDim lBuffer(16000)
             Dim lBufferSize As Integer = lBuffer.Length
             Dim lTotalSize As Integer = aString.Length
             Dim lCurrentPosition As Integer = 0
@@ -287,9 +282,8 @@ Public Class AlnedexClient
                     lCurrentSize = lTotalSize - lCurrentPosition
                 End If
                 Dim lMessageToSend As String = aString.Substring(lCurrentPosition, lCurrentSize)
-                Dim lData As Char() = lMessageToSend.ToCharArray()
                 ' The locale's ANSI code page, as Chr(176) uses; a double-byte character takes two bytes.
-                Dim lSendBuffer() As Byte = Encoding.GetEncoding(Globalization.CultureInfo.CurrentCulture.TextInfo.ANSICodePage).GetBytes(lData)
+                Dim lSendBuffer() As Byte = Encoding.GetEncoding(Globalization.CultureInfo.CurrentCulture.TextInfo.ANSICodePage).GetBytes(lMessageToSend)
                 aSocket.Send(lSendBuffer)
                 lCurrentPosition = lCurrentPosition + lCurrentSize
             End While
