@@ -108,7 +108,7 @@ Public Class AlnedexClient
     End Property
 
     Public Function RetrieveAccountStat() As AccountStatus
-        'Returns AccountStatus which is a structure defined in RDMailingStructures
+        'Returns AccountStatus which is a structure defined in ServerCommands.vb
 
         'Alnedex.RetrieveAccountStatus Client commands:
         ' <Command type="RetrieveInfo">
@@ -300,21 +300,16 @@ Public Class AlnedexClient
             End If
             Dim lResult As String = ""
 
-            Dim lculINVARIANT As New System.Globalization.CultureInfo("en-US", True)
-            lculINVARIANT.DateTimeFormat.ShortDatePattern = "yyyy/MM/dd HH:mm"
+            Dim lCulture As New System.Globalization.CultureInfo("en-US", True)
+            lCulture.DateTimeFormat.ShortDatePattern = "yyyy/MM/dd HH:mm"
 
-            Dim lDateTime As DateTime = DateTime.Parse(aDateTime, lculINVARIANT, Globalization.DateTimeStyles.NoCurrentDateDefault)
-            Dim instance As TimeZone = System.TimeZone.CurrentTimeZone
-            Dim l As DateTime = lDateTime
-            Dim z As DateTime = instance.ToUniversalTime(l)
-            Dim offset As TimeSpan = instance.GetUtcOffset(z)
-            Debug.Print("{0,-20:yyyy-MM-dd HH:mm}{1,-20:yyyy-MM-dd HH:mm}{2,-12}{3}", l, z, offset, instance.IsDaylightSavingTime(z))
+            Dim lDateTime As DateTime = DateTime.Parse(aDateTime, lCulture, Globalization.DateTimeStyles.NoCurrentDateDefault)
+            Dim lTimeZone As TimeZone = System.TimeZone.CurrentTimeZone
+            Dim lUniversalTime As DateTime = lTimeZone.ToUniversalTime(lDateTime)
+            Dim lOffset As TimeSpan = lTimeZone.GetUtcOffset(lUniversalTime)
+            Debug.Print("{0,-20:yyyy-MM-dd HH:mm}{1,-20:yyyy-MM-dd HH:mm}{2,-12}{3}", lDateTime, lUniversalTime, lOffset, lTimeZone.IsDaylightSavingTime(lUniversalTime))
 
-            Dim year As String = lDateTime.Year.ToString()
-            Dim month As String = lDateTime.Month.ToString()
-            Dim day As String = lDateTime.Day.ToString()
-
-            lResult = Format(z, "HH:mm yyyy/dd/MM")
+            lResult = Format(lUniversalTime, "HH:mm yyyy/dd/MM")
             Return lResult
         Catch ex As Exception
             LogCall("RDSClient.ConvertTimeDateToUTC(" & aDateTime & ") CatchAll Exception: " & ex.ToString)
@@ -332,8 +327,7 @@ Public Class AlnedexClient
                 .JobID = aJobID
             End With
 
-            Dim lResponse As New RDXMLResponse
-            lResponse = SendCommand(lCommand)
+            Dim lResponse As RDXMLResponse = SendCommand(lCommand)
             If lResponse.ResponseString = "Failed" Then
                 Return False
             End If
@@ -360,8 +354,7 @@ Public Class AlnedexClient
                 .JobID = aJobID
             End With
 
-            Dim lResponse As New RDXMLResponse
-            lResponse = SendCommand(lCommand)
+            Dim lResponse As RDXMLResponse = SendCommand(lCommand)
             If lResponse.ResponseString = "Failed" Then
                 Return False
             End If
@@ -388,8 +381,7 @@ Public Class AlnedexClient
                 .JobID = aJobID
             End With
 
-            Dim lResponse As New RDXMLResponse
-            lResponse = SendCommand(lCommand)
+            Dim lResponse As RDXMLResponse = SendCommand(lCommand)
             If lResponse.ResponseString = "Failed" Then
                 Return False
             End If
@@ -416,8 +408,7 @@ Public Class AlnedexClient
                 .JobID = aJobID
             End With
 
-            Dim lResponse As New RDXMLResponse
-            lResponse = SendCommand(lCommand)
+            Dim lResponse As RDXMLResponse = SendCommand(lCommand)
             If lResponse.ResponseString = "Failed" Then
                 Return False
             End If
@@ -432,7 +423,7 @@ Public Class AlnedexClient
         Dim lNames As String = "Email;"
         Dim lValues As String = ""
         Dim lRecipients As Integer = 0
-        Dim lName As String
+        Dim lEmail As String
         Dim lHasEmail As Boolean = False
 
         Dim loBuilder As StringBuilder
@@ -455,9 +446,9 @@ Public Class AlnedexClient
 
         Dim lUpdate As Integer = 0
         For Each lRow As DataRow In aContactList.Rows
-            lName = lRow("email").ToString() & ";"
-            If lName.Contains("@") And lName.Contains(".") Then
-                loBuilder.Append(lName)
+            lEmail = lRow("email").ToString() & ";"
+            If lEmail.Contains("@") And lEmail.Contains(".") Then
+                loBuilder.Append(lEmail)
                 lRecipients = lRecipients + 1
 
                 For Each lColumn As DataColumn In aContactList.Columns
@@ -518,8 +509,7 @@ Public Class AlnedexClient
                 .UserEmailAddress = aMessageDefinition.FromAddress
             End With
 
-            Dim lResponse As New RDXMLResponse
-            lResponse = SendCommand(lCommand)
+            Dim lResponse As RDXMLResponse = SendCommand(lCommand)
             If lResponse.ResponseString = "Failed" Then
                 mHasError = True
                 Return "failed"
@@ -566,8 +556,7 @@ Public Class AlnedexClient
                 .MacAddress = GetMACAdr()
             End With
 
-            Dim lResponse As New RDXMLResponse
-            lResponse = SendCommand(lCommand)
+            Dim lResponse As RDXMLResponse = SendCommand(lCommand)
             If lResponse.ResponseString = "Trial Account Creation Failed" Then
                 mHasError = True
                 mErrorDetails = lResponse.MessageToUser
@@ -585,7 +574,7 @@ Public Class AlnedexClient
         End Try
     End Function
     Public Function RetrieveJobInformation(ByVal aJobID As String) As JobInformation
-        'Returns JobInformation which is a structure defined in RDMailingStructures
+        'Returns JobInformation which is a structure defined in ServerCommands.vb
 
         'RDClient retrieve job information client command
         'Command
@@ -625,8 +614,7 @@ Public Class AlnedexClient
                 .JobID = aJobID
             End With
 
-            Dim lResponse As New RDXMLResponse
-            lResponse = SendCommand(lCommand)
+            Dim lResponse As RDXMLResponse = SendCommand(lCommand)
             If lResponse.ResponseString = "Failed" Then
                 mHasError = True
                 mErrorDetails = lResponse.MessageToUser
@@ -655,7 +643,7 @@ Public Class AlnedexClient
         End Try
     End Function
     Public Function RetrieveJobStatistics(ByVal aJobID As String) As JobStatistics
-        'Returns JobStatistics which is a structure defined in RDMailingStructures
+        'Returns JobStatistics which is a structure defined in ServerCommands.vb
 
         'RDClient retrieve job information client command
         '<Command type="RDJobStatistics">
@@ -698,9 +686,7 @@ Public Class AlnedexClient
 
             End With
 
-            Dim lResponse As RDXMLResponse
-            lResponse = New RDXMLResponse
-            lResponse = SendCommand(lCommand)
+            Dim lResponse As RDXMLResponse = SendCommand(lCommand)
             If lResponse.ResponseString = "Failed" Then
                 mHasError = True
                 mErrorDetails = lResponse.MessageToUser
@@ -769,9 +755,7 @@ Public Class AlnedexClient
 
             End With
 
-            Dim lResponse As RDXMLResponse
-            lResponse = New RDXMLResponse
-            lResponse = SendCommand(lCommand)
+            Dim lResponse As RDXMLResponse = SendCommand(lCommand)
             If lResponse.ResponseString = "TestMessageStatusResult" Then
                 lEnvelope.ResultCode = lResponse.MaxMails
                 lEnvelope.ResultExplanation = lResponse.MessageToUser
