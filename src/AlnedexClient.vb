@@ -194,7 +194,7 @@ Public Class AlnedexClient
                 Dim lDecoder As Decoder = Encoding.UTF8.GetDecoder()
                 LogCall("Alnedex.SendCommand: Begin of transmission to " & Me.ServerIP)
                 Dim lSuccess As Boolean
-                lSuccess = SubmitData(aCommand.ToXMLString, lSocket)
+                lSuccess = SubmitData(aCommand.ToCrudeString, lSocket)
                 If Not lSuccess Then Throw New IOException("Could not send the command to " & Me.ServerIP & ":" & Me.ServerPort)
                 Thread.Sleep(500)
                 lMessageFromServer = ""

@@ -57,7 +57,7 @@ Friend Class RDXMLCommand
     ''' it becomes "_mychr176_", and a Chr(176) ends it. For Command "SEND" and UserName "bob" the
     ''' text starts with "&lt;RDCMD&gt;SEND", Chr(176), a space, "bob" and Chr(176).
     ''' </summary>
-    Public Function ToXMLString() As String
+    Public Function ToCrudeString() As String
 
 
         Try
@@ -77,12 +77,12 @@ Friend Class RDXMLCommand
             myString = myString & " " & Trim(Replace(RecipientCount, Chr(176), "_mychr176_")) & Chr(176)
             myString = myString & " " & Trim(Replace(RecipientList, Chr(176), "_mychr176_")) & Chr(176)
             myString = myString & " " & Trim(Replace(EUVersion, Chr(176), "_mychr176_")) & Chr(176)
-            ToXMLString = "<RDCMD>" & myString & "<FinishedXMLStream>"
+            ToCrudeString = "<RDCMD>" & myString & "<FinishedXMLStream>"
 
         Catch ex As Exception
-            LogCall("RDXMLCommand.ToXMLString CatchAll Exception: " & ex.ToString)
+            LogCall("RDXMLCommand.ToCrudeString CatchAll Exception: " & ex.ToString)
             ' On failure the result is an empty string, so a caller never gets a partial frame.
-            ToXMLString = ""
+            ToCrudeString = ""
         End Try
 
     End Function

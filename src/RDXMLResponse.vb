@@ -57,31 +57,31 @@ Friend Class RDXMLResponse
     ''' text field is escaped as "_mychr176_"; the counters are numbers and hold none.
     ''' </summary>
     Public Function ToCrudeString() As String
-        Dim anXMLCode As String
+        Dim crudeString As String
 
 
-        anXMLCode = "<RDXML>"
-        anXMLCode = anXMLCode & " " & MaxMails & "?"
-        anXMLCode = anXMLCode & " " & MaxSize & "?"
-        anXMLCode = anXMLCode & " " & EmailsSent & "?"
-        anXMLCode = anXMLCode & " " & RemainingMails & "?"
-        anXMLCode = anXMLCode & " " & Replace(ResponseString, "?", "_mychr176_") & "?"
-        anXMLCode = anXMLCode & " " & Replace(Report, "?", "_mychr176_") & "?"
-        anXMLCode = anXMLCode & " " & Replace(MessageToUser, "?", "_mychr176_") & "?"
-        anXMLCode = anXMLCode & " " & Replace(UserName, "?", "_mychr176_") & "?"
-        anXMLCode = anXMLCode & " " & Replace(JobID, "?", "_mychr176_") & "?"
-        anXMLCode = anXMLCode & " " & Replace(IsTrialAccount, "?", "_mychr176_") & "?"
-        anXMLCode = anXMLCode & " " & Replace(Logfile, "?", "_mychr176_") & "?"
-        anXMLCode = anXMLCode & " " & Replace(UserEmail, "?", "_mychr176_") & "?"
-        anXMLCode = anXMLCode & " " & Replace(Pwd, "?", "_mychr176_") & "?"
-        anXMLCode = anXMLCode & "<FinishedXML>"
+        crudeString = "<RDXML>"
+        crudeString = crudeString & " " & MaxMails & "?"
+        crudeString = crudeString & " " & MaxSize & "?"
+        crudeString = crudeString & " " & EmailsSent & "?"
+        crudeString = crudeString & " " & RemainingMails & "?"
+        crudeString = crudeString & " " & Replace(ResponseString, "?", "_mychr176_") & "?"
+        crudeString = crudeString & " " & Replace(Report, "?", "_mychr176_") & "?"
+        crudeString = crudeString & " " & Replace(MessageToUser, "?", "_mychr176_") & "?"
+        crudeString = crudeString & " " & Replace(UserName, "?", "_mychr176_") & "?"
+        crudeString = crudeString & " " & Replace(JobID, "?", "_mychr176_") & "?"
+        crudeString = crudeString & " " & Replace(IsTrialAccount, "?", "_mychr176_") & "?"
+        crudeString = crudeString & " " & Replace(Logfile, "?", "_mychr176_") & "?"
+        crudeString = crudeString & " " & Replace(UserEmail, "?", "_mychr176_") & "?"
+        crudeString = crudeString & " " & Replace(Pwd, "?", "_mychr176_") & "?"
+        crudeString = crudeString & "<FinishedXML>"
 
-        ToCrudeString = anXMLCode
+        ToCrudeString = crudeString
 
     End Function
 
     Public Sub CreateFromCrudeString(ByVal aString As String)
-        Dim DelimiterArray() As String
+        Dim fieldArray() As String
 
 
         ' An empty string leaves all fields as they were.
@@ -90,26 +90,24 @@ Friend Class RDXMLResponse
         ' Drops the seven characters of "<RDXML>". An input shorter than that makes Right throw.
         Dim myString = Microsoft.VisualBasic.Right(aString, Microsoft.VisualBasic.Len(aString) - 7)
 
-        Dim stringArray(0) As Char
-        stringArray(0) = "?"
         ' A full reply splits into 14 parts: 13 fields and the trailing "<FinishedXML>", which is
         ' ignored. Fewer than 13 separators raises an index error. Trim removes the space written
         ' before each field.
-        DelimiterArray = myString.Split(stringArray)
+        fieldArray = myString.Split("?"c)
 
-        MaxMails = Trim(DelimiterArray(0))
-        MaxSize = Trim(DelimiterArray(1))
-        EmailsSent = Trim(DelimiterArray(2))
-        RemainingMails = Trim(DelimiterArray(3))
-        ResponseString = Trim(Replace(DelimiterArray(4), "_mychr176_", "?"))
-        Report = Trim(Replace(DelimiterArray(5), "_mychr176_", "?"))
-        MessageToUser = Trim(Replace(DelimiterArray(6), "_mychr176_", "?"))
-        UserName = Trim(Replace(DelimiterArray(7), "_mychr176_", "?"))
-        JobID = Trim(Replace(DelimiterArray(8), "_mychr176_", "?"))
-        IsTrialAccount = Trim(Replace(DelimiterArray(9), "_mychr176_", "?"))
-        Logfile = Trim(Replace(DelimiterArray(10), "_mychr176_", "?"))
-        UserEmail = Trim(Replace(DelimiterArray(11), "_mychr176_", "?"))
-        Pwd = Trim(Replace(DelimiterArray(12), "_mychr176_", "?"))
+        MaxMails = Trim(fieldArray(0))
+        MaxSize = Trim(fieldArray(1))
+        EmailsSent = Trim(fieldArray(2))
+        RemainingMails = Trim(fieldArray(3))
+        ResponseString = Trim(Replace(fieldArray(4), "_mychr176_", "?"))
+        Report = Trim(Replace(fieldArray(5), "_mychr176_", "?"))
+        MessageToUser = Trim(Replace(fieldArray(6), "_mychr176_", "?"))
+        UserName = Trim(Replace(fieldArray(7), "_mychr176_", "?"))
+        JobID = Trim(Replace(fieldArray(8), "_mychr176_", "?"))
+        IsTrialAccount = Trim(Replace(fieldArray(9), "_mychr176_", "?"))
+        Logfile = Trim(Replace(fieldArray(10), "_mychr176_", "?"))
+        UserEmail = Trim(Replace(fieldArray(11), "_mychr176_", "?"))
+        Pwd = Trim(Replace(fieldArray(12), "_mychr176_", "?"))
 
     End Sub
 End Class

@@ -84,7 +84,7 @@ Public Module Server
     End Sub
 
     ''' <summary>
-    ''' Reads the fields of RDXMLCommand.ToXMLString back, in its order.
+    ''' Reads the fields of RDXMLCommand.ToCrudeString back, in its order.
     ''' </summary>
     Private Function ReadFrame(ByVal aFrame As String) As RDXMLCommand
         Dim lText As String = aFrame.Substring(aFrame.IndexOf("<RDCMD>") + 7)
