@@ -61,19 +61,18 @@ Public Class MessageDefinition
 
     End Function
 
-    Private Function ConvertToBase64RFC(ByVal aString As String, ByVal includeISO As Boolean) As String
+    Private Function ConvertToBase64RFC(ByVal aString As String, ByVal asEncodedWord As Boolean) As String
         ' (A - Z | a - z | 0 - 9 | -_=? | Space | \r | \n)
         If EncodeBase64 = False Then Return aString
 
         Dim ByteArray = System.Text.Encoding.UTF8.GetBytes(aString)
         If ByteArray.Length > aString.Length Then
             ' A body part keeps to lines of 76 characters; an encoded word stays on one line.
-            Dim myString As String = System.Convert.ToBase64String(ByteArray, If(includeISO, Base64FormattingOptions.None, Base64FormattingOptions.InsertLineBreaks))
-            If includeISO Then
-                Dim returnString As String = "=?UTF-8?B?" & myString & "?="
-                Return returnString
+            Dim base64String As String = System.Convert.ToBase64String(ByteArray, If(asEncodedWord, Base64FormattingOptions.None, Base64FormattingOptions.InsertLineBreaks))
+            If asEncodedWord Then
+                Return "=?UTF-8?B?" & base64String & "?="
             Else
-                Return myString
+                Return base64String
             End If
 
         Else
@@ -182,19 +181,18 @@ Public Class MessageDefinition
 
         anAttachmentString = ""
 
-        Dim myArray() As String = Directory.GetFiles(HTMLImageLocationFolder)
+        Dim folderFiles() As String = Directory.GetFiles(HTMLImageLocationFolder)
         Dim lastSubFolder As String
 
-        Dim aTmpFileArray() As String
+        Dim folderParts() As String
 
-        aTmpFileArray = Split(HTMLImageLocationFolder, Path.DirectorySeparatorChar)
-        lastSubFolder = aTmpFileArray(aTmpFileArray.Length - 2)
+        folderParts = Split(HTMLImageLocationFolder, Path.DirectorySeparatorChar)
+        lastSubFolder = folderParts(folderParts.Length - 2)
 
-        For Each file As String In myArray
+        For Each file As String In folderFiles
             Dim fileName As String
-            Dim fileLocation As String = file
 
-            fileName = Path.GetFileName(fileLocation)
+            fileName = Path.GetFileName(file)
 
             Dim anImageLocationSearch As String = lastSubFolder & "/" & fileName
             Dim anImageLocationReplace As String = "cid:" & fileName
@@ -223,7 +221,7 @@ Public Class MessageDefinition
     ''' Produces base64 in lines of 76 characters. A failed read throws, so no message is built
     ''' with a broken image.
     ''' </summary>
-    Private Function EncodeBase64File(ByVal aFileName As Object) As String
+    Private Function EncodeBase64File(ByVal aFileName As String) As String
         Try
             Dim FileBytes As Byte()
             FileBytes = System.IO.File.ReadAllBytes(aFileName)
